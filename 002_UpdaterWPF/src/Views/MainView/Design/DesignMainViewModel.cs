@@ -1,0 +1,9 @@
+namespace Updater.WPF.Views.MainView.Design
+{
+    public class DesignMainViewModel : MainViewModel
+    {
+        public DesignMainViewModel()
+        {
+        }
+    }
+}
