@@ -202,9 +202,8 @@ namespace Cannoli.UniversalSettings
                 if (typeof(T).Assembly != typeof(object).Assembly)
                 {
                     var temp = i_Value.ToXElement<T>();
-                    // The serialized element takes the name exactly as passed, not lowered, so a
-                    // key with capitals may not be found by Get later.
-                    temp.Name = XName.Get(i_ElementName);
+                    // The serialized element takes the lowered name, the one Get looks up.
+                    temp.Name = XName.Get(lowered);
                     _document.Root?.Add(temp);
                 }
                 else
