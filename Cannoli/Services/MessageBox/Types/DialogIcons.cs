@@ -1,0 +1,8 @@
+namespace Cannoli.Services.MessageBox.Types
+{
+    public enum DialogIcons
+    {
+        Question,
+        Warning
+    }
+}

@@ -1,0 +1,9 @@
+namespace Cannoli.Services.MessageBox.Types
+{
+    public enum DialogResults
+    {
+        Yes,
+        No,
+        Cancel
+    }
+}

@@ -1,0 +1,6 @@
+namespace Cannoli.v5_0.Interfaces
+{
+    public interface ILogger
+    {
+    }
+}
