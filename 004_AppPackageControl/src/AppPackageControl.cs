@@ -19,8 +19,8 @@ namespace AppPackageControl
         private                                                   Grid   _layoutRoot;
         public static readonly DependencyProperty                ParentProductProperty = DependencyProperty.Register("ParentProduct"     , typeof(ProductRemote), typeof(AppPackageControl), new UIPropertyMetadata(null));
         public static readonly DependencyProperty                    AppPackageProperty = DependencyProperty.Register("AppPackage"       , typeof(AppPackage)   , typeof(AppPackageControl), new UIPropertyMetadata(null));
-        public static readonly DependencyProperty                   AllowInstallsProperty = DependencyProperty.Register("AllowInstalls"     , typeof(bool)         , typeof(AppPackageControl), new UIPropertyMetadata(null));
-        public static readonly DependencyProperty                          StateProperty = DependencyProperty.Register("State"              , typeof(ProductStates), typeof(AppPackageControl), new UIPropertyMetadata(null));
+        public static readonly DependencyProperty                   AllowInstallsProperty = DependencyProperty.Register("AllowInstalls"     , typeof(bool)         , typeof(AppPackageControl), new UIPropertyMetadata(false));
+        public static readonly DependencyProperty                          StateProperty = DependencyProperty.Register("State"              , typeof(ProductStates), typeof(AppPackageControl), new UIPropertyMetadata(default(ProductStates)));
         /// <summary>
         /// Every change of CurrentDisplayType re-runs the visual state switch; the default value is
         /// null.

@@ -4,7 +4,6 @@ using HexagonUpdater.Models;
 using Cannoli.v5_0.Interfaces.Commands;
 using Cannoli.v5_0.Commands;
 using System.Windows.Data;
-using HexagonUpdater.Models.Managers;
 
 namespace AppPackageControl
 {
