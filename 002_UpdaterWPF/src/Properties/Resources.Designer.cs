@@ -581,6 +581,12 @@ namespace Updater.WPF.Properties {
             }
         }
         
+        public static string SystemTrayService_ShowSystemTray_BridaLia {
+            get {
+                return ResourceManager.GetString("SystemTrayService_ShowSystemTray_BridaLia", resourceCulture);
+            }
+        }
+        
         public static string SystemTrayService_ShowSystemTray_Garrolor_Universal_Updater {
             get {
                 return ResourceManager.GetString("SystemTrayService_ShowSystemTray_Garrolor_Universal_Updater", resourceCulture);

@@ -5,16 +5,16 @@ using System.Windows;
 
 using Cannoli.UniversalSettings;
 
-using JalneLia.DAL.Helpers;
-using JalneLia.Models.Enums;
+using HexagonUpdater.DAL.Helpers;
+using HexagonUpdater.Models.Enums;
 
 using NLog;
 
 using Updater.WPF.Core;
 
-using ClrExtensions = JalneLia.Models.ClrExtensions;
-using AccessKey = JalneLia.Models.AccessKeyLocker.AccessKey;
-using JalneLia.Models;
+using ClrExtensions = HexagonUpdater.Models.ClrExtensions;
+using AccessKey = HexagonUpdater.Models.AccessKeyLocker.AccessKey;
+using HexagonUpdater.Models;
 
 namespace Updater.WPF.Services
 {

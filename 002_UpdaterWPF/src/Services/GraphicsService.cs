@@ -13,6 +13,11 @@ namespace Updater.WPF.Services
         private static Icon _bangGdiHandle;
         private static Icon _badgeGdiHandle;
 
+        /// <summary>
+        /// Mediator message carrying the pending-update count that the tray badge draws.
+        /// </summary>
+        public const string OnNotificationAdded = nameof(OnNotificationAdded);
+
         [DllImport( "user32.dll", CharSet = CharSet.Auto )]
         private static extern bool DestroyIcon( IntPtr i_Handle );
 

@@ -8,16 +8,15 @@ using System.Windows;
 using Cannoli.Services.MessageBox;
 using Cannoli.UniversalSettings;
 
-using JalneLia.DAL;
-using JalneLia.DAL.Interfaces;
-using JalneLia.Models;
-using JalneLia.Models.Interfaces;
+using HexagonUpdater.DAL;
+using HexagonUpdater.DAL.Interfaces;
+using HexagonUpdater.Models;
+using HexagonUpdater.Models.Interfaces;
 
 using NLog;
 
 using Updater.WPF.Utilities;
 using Updater.WPF.Views.TerminateHostAppWindow;
-using Updater.WPF.Views.UpdateDetail;
 
 namespace Updater.WPF.Services
 {

@@ -1,4 +1,4 @@
-using JalneLia.Models;
+using HexagonUpdater.Models;
 
 using NLog;
 
@@ -7,8 +7,8 @@ using Cannoli.UniversalSettings;
 using Updater.WPF.Utilities;
 using System;
 using System.Linq;
-using JalneLia.DAL;
-using JalneLia.Models.Interfaces;
+using HexagonUpdater.DAL;
+using HexagonUpdater.Models.Interfaces;
 
 namespace Updater.WPF.Services
 {

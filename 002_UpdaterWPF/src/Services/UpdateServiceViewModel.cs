@@ -445,7 +445,7 @@ namespace Updater.WPF.Services
 
 						using (LiteDatabase storagedatabase = new LiteDatabase(ClrExtensions.ToAppDataFilename("notificationHistory.db")))
 						{
-							LiteCollection<NotificationHistory> history = storagedatabase.GetCollection<NotificationHistory>();
+							ILiteCollection<NotificationHistory> history = storagedatabase.GetCollection<NotificationHistory>();
 
 							foreach (AppPackage availableUpdate in availableUpdates)
 							{
@@ -620,6 +620,21 @@ namespace Updater.WPF.Services
 						}
 					}
 				}
+
+				// A feed that cannot be loaded leaves an empty feed table, so the news shows no
+				// articles rather than stale ones.
+				try
+				{
+					await _webContentService.LoadFeedConfiguration(UpdaterDal);
+				}
+				catch (Exception e)
+				{
+					Logger.Error(e, "Could not load the news feed");
+				}
+
+				Articles = await _webContentService.GetArticles();
+				HeadlineArticles = Articles;
+				HeadlineArticlesAvailable = HeadlineArticles.Any();
 
 				try
 				{

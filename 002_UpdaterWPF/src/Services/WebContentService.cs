@@ -11,9 +11,9 @@ using System.Xml.XPath;
 using Cannoli.Services;
 using Cannoli.UniversalSettings;
 using Cannoli.v5_0.Base.ViewModels.Simple;
-using GarrolorUpdater.DAL.Interfaces;
-using GarrolorUpdater.DAL.Services;
-using GarrolorUpdater.Models;
+using HexagonUpdater.DAL.Interfaces;
+using HexagonUpdater.DAL.Services;
+using HexagonUpdater.Models;
 using HtmlAgilityPack;
 using NLog;
 using Updater.WPF.Properties;
@@ -330,11 +330,12 @@ namespace Updater.WPF.Services
 
         private string RootRelativeUrl(string i_Url, string i_HostUrl)
         {
-            if (!Uri.TryCreate(i_Url, UriKind.Absolute, out _))
+            // A missing value stays null, so the article is dropped as missing its image or link.
+            if (i_Url != null && !Uri.TryCreate(i_Url, UriKind.Absolute, out _))
             {
                 var host = new Uri(i_HostUrl);
 
-                return $"{host.Scheme}://{host.Host}/{i_Url}";
+                return $"{host.Scheme}://{host.Authority}/{i_Url}";
             }
 
             return i_Url;

@@ -1,3 +1,4 @@
+using Cannoli.UniversalSettings;
 using HexagonUpdater.Models.Interfaces;
 using Microsoft.ApplicationInsights.Extensibility;
 using NLog;
@@ -31,6 +32,14 @@ namespace Updater.WPF.Utilities
 
                 return _client;
             }
+        }
+
+        /// <summary>
+        /// Points telemetry at the instrumentation key stored (encrypted) under "AIKey".
+        /// </summary>
+        public static void Initialize()
+        {
+            TelemetryConfiguration.Active.InstrumentationKey = CodedHelper.Decrypt(Settings.Get("AIKey", string.Empty));
         }
     }
 }

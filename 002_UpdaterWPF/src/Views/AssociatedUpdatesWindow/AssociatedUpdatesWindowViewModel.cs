@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using Cannoli.v5_0.Commands;
 using Cannoli.v5_0.Interfaces.Commands;
-using GarrolorUpdater.Models;
+using HexagonUpdater.Models;
 using NLog;
 using Updater.WPF.Core;
 using Updater.WPF.Services;

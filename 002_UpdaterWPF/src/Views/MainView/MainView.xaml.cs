@@ -43,7 +43,7 @@ namespace Updater.WPF.Views.MainView
 
                 DispatcherService.Init( this );
 
-                mediator.Register( EnumMessages.WindowEvents.ShowMainWindow, async i_Arg =>
+                mediator.Register( Mediator.EnumMessages.WindowEvents.ShowMainWindow, async i_Arg =>
                                                                               {
                                                                                   // Taskbar presence and visibility are restored
                                                                                   // before the restore command, since a hidden window
@@ -116,6 +116,8 @@ namespace Updater.WPF.Views.MainView
         }
 
         #endregion
+
+        private void ClearSearch_OnClick( object i_Sender, RoutedEventArgs i_E ) => SearchBox.Clear();
 
         private void MainView_OnClosing( object i_Sender, CancelEventArgs i_E )
         {

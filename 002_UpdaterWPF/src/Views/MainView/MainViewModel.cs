@@ -10,12 +10,11 @@ using Cannoli.Services.Services;
 using Cannoli.UniversalSettings;
 using Cannoli.v5_0.Commands;
 using Cannoli.v5_0.Interfaces.Commands;
-using GarrolorUpdater.DAL.Helpers;
-using GarrolorUpdater.DAL.Models;
-using GarrolorUpdater.Models;
-using GarrolorUpdater.Models.Interfaces;
+using HexagonUpdater.DAL.Helpers;
+using HexagonUpdater.DAL.Models;
+using HexagonUpdater.Models;
+using HexagonUpdater.Models.Interfaces;
 using NLog;
-using QueryString.NETCore;
 using Updater.WPF.Core;
 using Updater.WPF.Properties;
 using Updater.WPF.Services;
@@ -636,7 +635,7 @@ namespace Updater.WPF.Views.MainView
 
         private async System.Threading.Tasks.Task DownloadPrerequisites(AppPackage i_Package, bool i_ForceShowDialog = false)
         {
-            var dlg = new AssociatedUpdatesWindow()
+            var dlg = new AssociatedUpdatesWindow.AssociatedUpdatesWindow()
                       {
                           Owner = WindowService.GetMainWindow()
                       };
@@ -803,7 +802,7 @@ namespace Updater.WPF.Views.MainView
         private void OnShowOtherVersionsCommand(ProductRemote i_Product)
         {
 
-            var x = new OtherVersionsWindow()
+            var x = new OtherVersionsWindow.OtherVersionsWindow()
                     {
                         Owner = WindowService.GetMainWindow()
                     };
@@ -840,7 +839,7 @@ namespace Updater.WPF.Views.MainView
 
         private void OnShowVersionInfoCommand(object[] i_objects)
         {
-            var x = new VersionInfoWindow()
+            var x = new VersionInfoWindow.VersionInfoWindow()
                     {
                         Owner = WindowService.GetMainWindow()
                     };

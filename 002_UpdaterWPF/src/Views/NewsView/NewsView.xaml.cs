@@ -1,5 +1,4 @@
 using System;
-using System.Windows.Controls;
 using Cannoli.v5_0.Base.Views;
 
 namespace Updater.WPF.Views.NewsView
@@ -14,6 +13,13 @@ namespace Updater.WPF.Views.NewsView
 		public NewsView()
 		{
 			InitializeComponent();
+
+			// The slideshow runs only while the news is on screen.
+			IsVisibleChanged += (i_Sender, i_E) =>
+			{
+				if ((bool)i_E.NewValue) (DataContext as NewsViewModel)?.EnableNews();
+				else (DataContext as NewsViewModel)?.DisableNews();
+			};
 		}
 
 		public override Type GetViewModelType()

@@ -1,7 +1,7 @@
 using System;
 using Cannoli.v5_0.Commands;
-using GarrolorUpdater.Models;
-using GarrolorUpdater.Models.Interfaces;
+using HexagonUpdater.Models;
+using HexagonUpdater.Models.Interfaces;
 using NLog;
 using Updater.WPF.Core;
 using Updater.WPF.Services;

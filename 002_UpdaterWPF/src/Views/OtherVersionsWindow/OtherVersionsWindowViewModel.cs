@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using Cannoli.v5_0.Commands;
 using Cannoli.v5_0.Interfaces.Commands;
-using GarrolorUpdater.Models;
+using HexagonUpdater.Models;
 using Models;
 using Updater.WPF.Core;
 using Updater.WPF.Services;

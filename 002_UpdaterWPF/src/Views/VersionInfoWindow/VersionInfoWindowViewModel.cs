@@ -6,7 +6,7 @@ using NLog;
 using Updater.WPF.Core;
 using Updater.WPF.Services;
 using Updater.WPF.Views.MainView;
-using GarrolorUpdater.Models;
+using HexagonUpdater.Models;
 using Models;
 
 namespace Updater.WPF.Views.VersionInfoWindow

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
-using GarrolorUpdater.DAL.Helpers;
-using GarrolorUpdater.Models;
+using HexagonUpdater.DAL.Helpers;
+using HexagonUpdater.Models;
 
 namespace Updater.WPF.Views.KeysView.Models
 {
