@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Diagnostics;
 using System.Windows;
 using System.Windows.Controls;
@@ -14,10 +15,10 @@ namespace AppPackageControl
     /// Package tile whose template must hold a Grid named "AppPackage"; the visual state of that
     /// Grid follows CurrentDisplayType.
     /// </summary>
-    public class AppPackageControl : UserControl
+    public class AppPackageControl : UserControl, INotifyPropertyChanged
     {
         private                                                   Grid   _layoutRoot;
-        public static readonly DependencyProperty                ParentProductProperty = DependencyProperty.Register("ParentProduct"     , typeof(ProductRemote), typeof(AppPackageControl), new UIPropertyMetadata(null));
+        public static readonly DependencyProperty                ParentProductProperty = DependencyProperty.Register("ParentProduct"     , typeof(ProductRemote), typeof(AppPackageControl), new UIPropertyMetadata(null, DerivedChanged));
         public static readonly DependencyProperty                    AppPackageProperty = DependencyProperty.Register("AppPackage"       , typeof(AppPackage)   , typeof(AppPackageControl), new UIPropertyMetadata(null));
         public static readonly DependencyProperty                   AllowInstallsProperty = DependencyProperty.Register("AllowInstalls"     , typeof(bool)         , typeof(AppPackageControl), new UIPropertyMetadata(false));
         public static readonly DependencyProperty                          StateProperty = DependencyProperty.Register("State"              , typeof(ProductStates), typeof(AppPackageControl), new UIPropertyMetadata(default(ProductStates)));
@@ -27,7 +28,7 @@ namespace AppPackageControl
         /// </summary>
         public static readonly DependencyProperty             CurrentDisplayTypeProperty = DependencyProperty.Register("CurrentDisplayType" , typeof(string)       , typeof(AppPackageControl), new UIPropertyMetadata(DisplayTypeChanged));
         public static readonly DependencyProperty                    ProductNameProperty = DependencyProperty.Register("ProductName"        , typeof(string)       , typeof(AppPackageControl), new UIPropertyMetadata(null));
-        public static readonly DependencyProperty                CommandDictionaryProperty = DependencyProperty.Register("CommandDictionary"    , typeof(Dictionary<string,IRelayCommand>), typeof(AppPackageControl), new UIPropertyMetadata(null));
+        public static readonly DependencyProperty                CommandDictionaryProperty = DependencyProperty.Register("CommandDictionary"    , typeof(Dictionary<string,IRelayCommand>), typeof(AppPackageControl), new UIPropertyMetadata(null, DerivedChanged));
 
         /// <summary>
         /// These read the raw URLs before detokenizing, so a link can be visible yet do nothing
@@ -166,6 +167,19 @@ namespace AppPackageControl
         {
             string url = ParentProduct.IdeaCenterUrl.DeTokenize();
             if (url?.IsUrl() == true) Process.Start(url);
+        }
+
+        public event PropertyChangedEventHandler PropertyChanged;
+
+        /// <summary>
+        /// The commands and link flags are read from these two, which the tile's bindings often
+        /// receive after the template has read them; the template reads them all again.
+        /// </summary>
+        private static void DerivedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        {
+            var appPackage = d as AppPackageControl;
+
+            appPackage?.PropertyChanged?.Invoke(appPackage, new PropertyChangedEventArgs(string.Empty));
         }
 
         private static void DisplayTypeChanged(System.Windows.DependencyObject d, DependencyPropertyChangedEventArgs e)

@@ -110,11 +110,12 @@ namespace Updater.WPF.Services
 
                     try { Settings.Save(); }
                     catch(Exception i_Exception) { Logger.Error(i_Exception, "Could not save settings after setting property"); }
-
-                    // Rings are offered to everyone outside edit mode; in edit mode only when the
-                    // basic catalog is selected.
-                    IsAvailableRings = !EditMode || SelectedCatalog == Catalogs.BasicCatalog;
                 }
+
+                // Rings are offered to everyone outside edit mode; in edit mode only when the
+                // basic catalog is selected. Worked out on every assignment, since Load assigns
+                // the unchanged default catalog.
+                IsAvailableRings = !EditMode || SelectedCatalog == Catalogs.BasicCatalog;
             }
         }
 

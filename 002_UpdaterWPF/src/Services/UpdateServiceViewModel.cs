@@ -10,6 +10,7 @@ using HexagonUpdater.Models;
 using HexagonUpdater.Models.Enums;
 using HexagonUpdater.Models.Interfaces;
 using LiteDB;
+using Newtonsoft.Json.Linq;
 using NLog;
 using System;
 using System.Collections.Generic;
@@ -369,8 +370,10 @@ namespace Updater.WPF.Services
 		private async void OnSignalRRefreshCatalog(string i_Message)
 		{
 			string currentUpdaterCatalog = UpdaterDal.GetSelectedCatalog().ToString();
+			// A work packet carries the refresh text or the catalog name in its Code.
+			string code = JsonService.IsValidJson(i_Message) ? (JToken.Parse(i_Message) as JObject)?.Value<string>("Code") ?? i_Message : i_Message;
 			// only accept latest version message
-			if (!i_Message.Equals("Refresh Catalog") && !i_Message.Equals(currentUpdaterCatalog, StringComparison.InvariantCultureIgnoreCase))
+			if (!code.Equals("Refresh Catalog") && !code.Equals(currentUpdaterCatalog, StringComparison.InvariantCultureIgnoreCase))
 			{
 				return;
 			}
@@ -591,6 +594,9 @@ namespace Updater.WPF.Services
 							}
 						}
 					}
+
+					// The count of pending updates follows every refresh, connected or not.
+					CalculateAvailableUpdate();
 				});
 
 				ProductRemote universalUpdater = UpdaterDal.CatalogManager.UpdateManger.GetProduct("UniversalUpdater");
