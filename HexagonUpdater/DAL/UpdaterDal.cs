@@ -8,6 +8,7 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using Cannoli.UniversalSettings;
+using HexagonUpdater.DAL.Helpers;
 using HexagonUpdater.DAL.Interfaces;
 using HexagonUpdater.DAL.LightDb;
 using HexagonUpdater.DAL.Services;
@@ -42,7 +43,12 @@ namespace HexagonUpdater.DAL
 
         #region Catalog
 
-        public Catalogs GetSelectedCatalog() => Settings.Get("Catalog", Catalogs.BasicCatalog);
+        /// <summary>
+        /// The catalog chosen in the settings; as in GlobalSettings, only edit mode may choose another
+        /// than the basic catalog.
+        /// </summary>
+        public Catalogs GetSelectedCatalog() =>
+            AccessKey.CanAccess(Encryption.Encrypt("DevEditMode")) ? Settings.Get("Catalog", Catalogs.BasicCatalog) : Catalogs.BasicCatalog;
 
         public string GetCatalogFilename() => $"{GetSelectedCatalog()}.json";
 

@@ -167,7 +167,5 @@ namespace HexagonUpdater.Models
         /// An unknown ring number falls back to the stable ring.
         /// </summary>
         public static UpdateFrequency FromInt(int i_Ring) => All.FirstOrDefault(i_X => i_X.Ring == i_Ring) ?? StableFrequency;
-
-        public override string ToString() => Name;
     }
 }

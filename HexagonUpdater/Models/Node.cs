@@ -69,8 +69,6 @@ namespace HexagonUpdater.Models
         }
 
         internal Node Root => _ParentNode?.Root ?? this;
-
-        public override string ToString() => Identity;
     }
 
     /// <summary>

@@ -1,9 +1,13 @@
 using System.Linq;
 using System.Threading.Tasks;
+using Cannoli.UniversalSettings;
+using HexagonUpdater.DAL;
 using HexagonUpdater.DAL.Helpers;
+using HexagonUpdater.DAL.LightDb;
 using HexagonUpdater.DAL.Services;
 using HexagonUpdater.Models;
 using HexagonUpdater.Models.AccessKeyLocker;
+using HexagonUpdater.Models.Enums;
 using Xunit;
 
 namespace HexagonUpdater.Tests
@@ -71,8 +75,16 @@ namespace HexagonUpdater.Tests
             Assert.False(AccessKey.CanAccess(Encryption.Encrypt("PM_Mode")));
             Assert.Equal(string.Empty, Encryption.Decrypt("DevEditMode"));
 
+            // Only edit mode reaches a catalog other than the basic one.
+            var dal = new UpdaterDal(new LightDbCatalogManager(), new WebConfiguration());
+            Settings.Set("Catalog", Catalogs.DevCatalog);
+            var withKey = dal.GetSelectedCatalog();
             AccessKeyService.RemoveEncodedKey(ring, ring.AccessKeys.Single());
+            var withoutKey = dal.GetSelectedCatalog();
+            Settings.Set("Catalog", Catalogs.BasicCatalog);
+
             Assert.False(AccessKey.CanAccess(Encryption.Encrypt("DevEditMode")));
+            Assert.Equal(new[] { Catalogs.DevCatalog, Catalogs.BasicCatalog }, new[] { withKey, withoutKey });
         }
     }
 }

@@ -95,7 +95,6 @@ namespace HexagonUpdater.Tests
 
             Assert.False(alpha.SubscribeToNotifications);
             Assert.False(alpha.IsUpdatePending);
-            Assert.Equal(alpha.ToSettingsKey(alpha.DownloadInfo.Version), alpha.ToSettingsKey());
             Settings.Remove("NotificationSubscriptions", $"Subscription-{"Alpha/Release".NormalizeForKey()}");
         }
     }

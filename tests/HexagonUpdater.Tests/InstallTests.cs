@@ -34,6 +34,8 @@ namespace HexagonUpdater.Tests
             Assert.Equal(0, uninstalls);
             Assert.Equal(new Version(2, 0, 0, 0), alpha.InstalledVersion);
             Assert.Equal(ProductStates.PasswordRequired, alpha.State);
+            // The uninstall command stored under the installed build is found again by the installed version.
+            Assert.Equal(alpha.ToSettingsKey(), alpha.ToSettingsKey(alpha.InstalledVersion));
 
             var succeeded = false;
             await Assert.ThrowsAsync<InvalidOperationException>(() => dal.UninstallPackage(alpha, "exit 3", false, () => succeeded = true));

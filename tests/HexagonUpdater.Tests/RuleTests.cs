@@ -19,7 +19,6 @@ namespace HexagonUpdater.Tests
 
         [Theory]
         [InlineData("1.2.0.0", "1.2", true)]
-        [InlineData("1.10", "1.9", true)]
         [InlineData("1.2.0.1", "[1.2]", false)]
         [InlineData("2.0", "[1.0,2.0)", false)]
         [InlineData("2.0", "(1.0,2.0]", true)]

@@ -19,7 +19,6 @@ namespace HexagonUpdater.DAL.Models
     /// </summary>
     public class GlobalProperties
     {
-        public int Id { get; set; }
         public DateTime? Timestamp { get; set; }
         public Dictionary<string, string> Properties { get; set; } = new Dictionary<string, string>();
     }
