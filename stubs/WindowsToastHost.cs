@@ -22,10 +22,11 @@ namespace Windows.UI.Notifications
     {
         public ToastNotification(XmlDocument i_Content)
         {
-            Content = i_Content ?? throw new ArgumentNullException(nameof(i_Content));
+            if (i_Content == null)
+            {
+                throw new ArgumentNullException(nameof(i_Content));
+            }
         }
-
-        public XmlDocument Content { get; }
 
         public string Tag { get; set; }
 

@@ -108,15 +108,15 @@ Friend Module RunProj
 End Module
 
 ''' <summary>
-''' The frame of one event: the object that raised it, its EventArgs, its parameters and its name,
-''' from the handler's start to Zavershit. Frames nest when a handler raises another event.
+''' The frame of one event, from the handler's start to Zavershit: its EventArgs give the event's
+''' parameters. Frames nest when a handler raises another event.
 ''' </summary>
 Friend Class PropertysSobyt
     Private Shared ReadOnly otkrytye As New List(Of PropertysSobyt)
-    Public ReadOnly Obj As Object, E As Object, Paramy As Object, Imya As String
+    Private ReadOnly E As Object
 
     Public Sub New(ByVal obj As Object, ByVal e As Object, ByVal paramy As Object, ByVal imya As String)
-        Me.Obj = obj : Me.E = e : Me.Paramy = paramy : Me.Imya = imya
+        Me.E = e
         otkrytye.Add(Me)
     End Sub
 
