@@ -118,6 +118,6 @@ namespace HexagonUpdater.Models
         }
 
         public static string GetValueOrDefault(this IDictionary<string, string> i_Dictionary, string i_Key, string i_Default) =>
-            i_Dictionary != null && i_Key != null && i_Dictionary.TryGetValue(i_Key, out var value) ? value : i_Default;
+            i_Dictionary != null && i_Dictionary.TryGetValue(i_Key, out var value) ? value : i_Default;
     }
 }

@@ -15,10 +15,6 @@ namespace Updater.WPF.Core
         /// </summary>
         protected IDispatcherHelper _dispatcher;
 
-        protected ViewModelBase()
-        {
-        }
-
         public bool IsInDesignMode => Designer.IsInDesignModeStatic;
 
         protected IDispatcherHelper Dispatcher => _dispatcher;

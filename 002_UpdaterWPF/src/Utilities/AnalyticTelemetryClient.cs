@@ -27,7 +27,7 @@ namespace Updater.WPF.Utilities
 
         public void TrackEvent(string name, object data)
         {
-            _client.TrackEvent(name, ToProperties(data));
+            _client.TrackEvent(name, new Dictionary<string, string> { { "Data", data?.ToString() } });
         }
 
         public void TrackRequest(string name, object data)
@@ -87,11 +87,6 @@ namespace Updater.WPF.Utilities
                 dependency.Properties["Data"] = data?.ToString();
                 _client.TrackDependency(dependency);
             }
-        }
-
-        private static IDictionary<string, string> ToProperties(object i_Data)
-        {
-            return new Dictionary<string, string> { { "Data", i_Data?.ToString() } };
         }
     }
 }

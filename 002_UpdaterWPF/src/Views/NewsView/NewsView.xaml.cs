@@ -17,8 +17,14 @@ namespace Updater.WPF.Views.NewsView
 			// The slideshow runs only while the news is on screen.
 			IsVisibleChanged += (i_Sender, i_E) =>
 			{
-				if ((bool)i_E.NewValue) (DataContext as NewsViewModel)?.EnableNews();
-				else (DataContext as NewsViewModel)?.DisableNews();
+				if ((bool)i_E.NewValue)
+				{
+					(DataContext as NewsViewModel)?.EnableNews();
+				}
+				else
+				{
+					(DataContext as NewsViewModel)?.DisableNews();
+				}
 			};
 		}
 
