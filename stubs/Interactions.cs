@@ -49,10 +49,14 @@ namespace Microsoft.Expression.Interactions
             set { SetValue(FalseStateProperty, value); }
         }
 
+        // A state is gone to only once the element is loaded: before that, the storyboards' targets may not exist yet.
+        private bool _isLoaded;
+
         protected override void OnAttached()
         {
             base.OnAttached();
             AssociatedObject.Loaded += OnLoaded;
+            _isLoaded = AssociatedObject.IsLoaded;
             UpdateState(false);
         }
 
@@ -64,6 +68,7 @@ namespace Microsoft.Expression.Interactions
 
         private void OnLoaded(object i_Sender, RoutedEventArgs i_E)
         {
+            _isLoaded = true;
             UpdateState(false);
         }
 
@@ -74,7 +79,7 @@ namespace Microsoft.Expression.Interactions
 
         private void UpdateState(bool i_UseTransitions)
         {
-            if (AssociatedObject == null)
+            if (AssociatedObject == null || !_isLoaded)
             {
                 return;
             }
