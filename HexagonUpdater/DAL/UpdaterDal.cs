@@ -198,14 +198,14 @@ namespace HexagonUpdater.DAL
             {
                 await RunCommand(i_UninstallCommand);
             }
-            catch
+            finally
             {
+                // Out of Uninstalling before the callback, whose refresh skips a busy catalog; the
+                // installed version it reads is re-read after it.
                 if (!i_KeepState)
                 {
                     i_Package.RevertStatus();
                 }
-
-                throw;
             }
 
             onSuccess?.Invoke();
@@ -236,7 +236,9 @@ namespace HexagonUpdater.DAL
                 return;
             }
 
-            var running = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(i_Package.IdentifyingFile));
+            // The updater's own package finds the running updater: the current process is never one to close.
+            var self = Process.GetCurrentProcess().Id;
+            var running = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(i_Package.IdentifyingFile)).Where(i_X => i_X.Id != self).ToArray();
             if (!running.Any())
             {
                 return;

@@ -42,7 +42,8 @@ namespace HexagonUpdater.Tests
             Assert.False(succeeded);
             Assert.Equal(ProductStates.PasswordRequired, alpha.State);
 
-            await dal.UninstallPackage(alpha, alpha.DownloadInfo.LocalUninstallCommand, false, () => succeeded = true);
+            // The callback's refresh needs a catalog that is no longer busy, its key the installed version.
+            await dal.UninstallPackage(alpha, alpha.DownloadInfo.LocalUninstallCommand, false, () => succeeded = !catalog.Apps.IsBusy() && alpha.IsInstalled);
 
             Assert.True(succeeded);
             Assert.False(File.Exists(_fixture.Alpha("alpha.dll")));
@@ -90,6 +91,10 @@ namespace HexagonUpdater.Tests
                 Assert.True(running.HasExited);
                 Assert.Equal(new Version(2, 0, 0, 0), alpha.InstalledVersion);
             }
+
+            // The updater's own package finds the running updater: it is not offered to close.
+            alpha.IdentifyingFile = Process.GetCurrentProcess().ProcessName + ".exe";
+            await dal.InstallUpdate(alpha, null, new Window(false));
         }
 
         /// <summary>
