@@ -1,4 +1,5 @@
 using System;
+using System.Windows.Input;
 using Cannoli.v5_0.Interfaces.Commands;
 
 namespace Cannoli.v5_0.Commands
@@ -17,13 +18,20 @@ namespace Cannoli.v5_0.Commands
             _canExecute = i_CanExecute;
         }
 
-        public event EventHandler CanExecuteChanged;
+        private EventHandler _canExecuteChanged;
+
+        // As WPF's own commands do, it is also asked again whenever WPF suggests a re-query.
+        public event EventHandler CanExecuteChanged
+        {
+            add { _canExecuteChanged += value; CommandManager.RequerySuggested += value; }
+            remove { _canExecuteChanged -= value; CommandManager.RequerySuggested -= value; }
+        }
 
         public bool CanExecute(object i_Parameter) => _canExecute == null || _canExecute();
 
         public void Execute(object i_Parameter) => _execute();
 
-        public void RaiseCanExecuteChanged() => CanExecuteChanged?.Invoke(this, EventArgs.Empty);
+        public void RaiseCanExecuteChanged() => _canExecuteChanged?.Invoke(this, EventArgs.Empty);
     }
 
     /// <summary>
@@ -40,13 +48,20 @@ namespace Cannoli.v5_0.Commands
             _canExecute = i_CanExecute;
         }
 
-        public event EventHandler CanExecuteChanged;
+        private EventHandler _canExecuteChanged;
+
+        // As WPF's own commands do, it is also asked again whenever WPF suggests a re-query.
+        public event EventHandler CanExecuteChanged
+        {
+            add { _canExecuteChanged += value; CommandManager.RequerySuggested += value; }
+            remove { _canExecuteChanged -= value; CommandManager.RequerySuggested -= value; }
+        }
 
         public bool CanExecute(object i_Parameter) => _canExecute == null || _canExecute(Cast(i_Parameter));
 
         public void Execute(object i_Parameter) => _execute(Cast(i_Parameter));
 
-        public void RaiseCanExecuteChanged() => CanExecuteChanged?.Invoke(this, EventArgs.Empty);
+        public void RaiseCanExecuteChanged() => _canExecuteChanged?.Invoke(this, EventArgs.Empty);
 
         // A null parameter becomes default(T), so value-type commands bound before their
         // parameter is available do not throw.
