@@ -191,6 +191,8 @@ namespace Updater.WPF.Services
         public override void Load()
         {
             _downloadCacheLocation = ClrExtensions.DownloadCacheLocation;
+            // The settings page has bound it already.
+            RaisePropertyChanged(nameof(DownloadCacheLocation));
             // EditMode must be set before SelectedCatalog, since the catalog choice and ring
             // availability both depend on it.
             EditMode           = AccessKey.CanAccess(Encryption.Encrypt("DevEditMode"));

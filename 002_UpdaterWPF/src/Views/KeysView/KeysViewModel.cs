@@ -234,6 +234,8 @@ namespace Updater.WPF.Views.KeysView
                 // Update our collection
                 Dispatcher.Invoke(() =>
                 {
+                    // The rows replace what Keys holds: a refresh can raise OnCatalogChanged without OnCatalogChanging.
+                    Keys.Clear();
                     foreach (var keyDisplay in keyDisplayDatabank)
                     {
                         // Each key gets a single placeholder child (Node null) so the tree shows
