@@ -64,8 +64,9 @@ namespace Updater.WPF.Effects
             AssociatedObject.MouseEnter -= AssociatedObject_MouseEnter;
             AssociatedObject.MouseLeave -= AssociatedObject_MouseLeave;
             AssociatedObject.MouseMove -= AssociatedObject_MouseMove;
-            // Clearing _effect makes OnChanged ignore later property changes, but the element
-            // keeps the detached effect as its Effect.
+            // Clearing _effect makes OnChanged ignore later property changes; the element drops
+            // the effect with it.
+            AssociatedObject.Effect = null;
             _effect = null;
         }
 
@@ -111,9 +112,8 @@ namespace Updater.WPF.Effects
 
             behavior._effect.HighlightColor = behavior.HighlightColor;
             behavior._effect.Radius = behavior.Radius;
-            // This sets brightness even while the mouse is outside, making the highlight visible
-            // until the next MouseLeave.
-            behavior._effect.Brightness = behavior.Brightness;
+            // While the mouse is outside the highlight stays dimmed; MouseEnter brings it back.
+            behavior._effect.Brightness = behavior.AssociatedObject.IsMouseOver ? behavior.Brightness : 0.0;
         }
     }
 }

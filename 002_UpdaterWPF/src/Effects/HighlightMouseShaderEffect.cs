@@ -61,12 +61,12 @@ namespace Updater.WPF.Effects
         {
             PixelShader = _pixelShader;
 
-            // Pushes the default values to the shader registers; Brightness is not pushed here, so
-            // the shader sees it only after its first change.
+            // Pushes the default values to the shader registers.
             UpdateShaderValue(InputProperty);
             UpdateShaderValue(CenterProperty);
             UpdateShaderValue(HighlightColorProperty);
             UpdateShaderValue(RadiusProperty);
+            UpdateShaderValue(BrightnessProperty);
         }
 
         public Brush Input

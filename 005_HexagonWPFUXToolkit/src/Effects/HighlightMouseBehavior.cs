@@ -47,7 +47,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
         }
 
         /// <summary>
-        /// MouseMove is subscribed here and again on every MouseEnter.
+        /// MouseMove is subscribed here and again on every MouseEnter, once at most.
         /// </summary>
         protected override void OnAttached()
         {
@@ -65,6 +65,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
             AssociatedObject.MouseLeave -= AssociatedObject_MouseLeave;
             AssociatedObject.MouseMove -= AssociatedObject_MouseMove;
 
+            AssociatedObject.Effect = null;
             _effect = null;
         }
 
@@ -79,6 +80,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
 
         private void AssociatedObject_MouseEnter(object sender, MouseEventArgs e)
         {
+            AssociatedObject.MouseMove -= AssociatedObject_MouseMove;
             AssociatedObject.MouseMove += AssociatedObject_MouseMove;
             _effect.Brightness = Brightness;
         }
@@ -111,7 +113,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
             if (behavior._effect == null) return;
             behavior._effect.HighlightColor = behavior.HighlightColor;
             behavior._effect.Radius = behavior.Radius;
-            behavior._effect.Brightness = behavior.Brightness;
+            behavior._effect.Brightness = behavior.AssociatedObject.IsMouseOver ? behavior.Brightness : 0;
         }
     }
 }

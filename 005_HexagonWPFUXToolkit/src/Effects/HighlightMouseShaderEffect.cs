@@ -48,7 +48,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
         }
 
         /// <summary>
-        /// Brightness is not pushed here, so the shader gets it only when it first changes.
+        /// Pushes the default values to the shader registers.
         /// </summary>
         public HighlightMouseShaderEffect()
         {
@@ -58,6 +58,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
             UpdateShaderValue(CenterProperty);
             UpdateShaderValue(HighlightColorProperty);
             UpdateShaderValue(RadiusProperty);
+            UpdateShaderValue(BrightnessProperty);
         }
 
         public Point Center
