@@ -85,15 +85,15 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
         {
             var result = false;
 
-            // A null Binding is written back as an empty string so the equality operators compare
-            // it as text.
-            if (Binding == null) Binding = "";
+            // A null Binding is read as an empty string so the equality operators compare it as
+            // text; the bound value itself is left as it is.
+            var binding = Binding ?? "";
 
             // Equals and NotEqual compare lower-cased strings, so "True" equals "true".
             if (Operator == Operators.Equals || Operator == Operators.NotEqual)
             {
-                var value1 = Binding.ToString().ToLower();
-                var value2 = Value.ToLower();
+                var value1 = binding.ToString().ToLower();
+                var value2 = (Value ?? "").ToLower();
                 switch (Operator)
                 {
                     case Operators.Equals:
@@ -107,7 +107,10 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
             }
             else
             {
-                var num = System.Convert.ToDouble(Binding);
+                // Text that is no number counts as 0, as Value does.
+                double num;
+                if (binding is string text) double.TryParse(text, out num);
+                else num = System.Convert.ToDouble(binding);
                 double.TryParse(Value, out var num2);
 
                 switch (Operator)

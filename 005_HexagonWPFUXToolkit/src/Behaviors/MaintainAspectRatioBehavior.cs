@@ -44,8 +44,18 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
             (d as MaintainAspectRatioBehavior)?.UpdateSize();
         }
 
+        /// <summary>
+        /// Parts set in markup arrive before the panel does; the size is set once it is attached.
+        /// </summary>
+        protected override void OnAttached()
+        {
+            base.OnAttached();
+            UpdateSize();
+        }
+
         private void UpdateSize()
         {
+            if (AssociatedObject == null) return;
             // A zero part would give a ratio of zero or infinity, so no size is set.
             if (AspectRatioHeight == 0 || AspectRatioWidth == 0) return;
             var aspectRatio = AspectRatioWidth / AspectRatioHeight;

@@ -46,7 +46,16 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
         private static void TargetObjectChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             if (!(d is SetStateBehavior behavior)) return;
-            behavior.TargetObject.IsVisibleChanged += OnVisibilityChanged;
+            if (e.OldValue is FrameworkElement oldTarget) oldTarget.IsVisibleChanged -= behavior.OnTargetVisibilityChanged;
+            if (behavior.TargetObject != null) behavior.TargetObject.IsVisibleChanged += behavior.OnTargetVisibilityChanged;
+        }
+
+        /// <summary>
+        /// TargetObject's Tag is its own, so its handler belongs to the behavior.
+        /// </summary>
+        private void OnTargetVisibilityChanged(object sender, DependencyPropertyChangedEventArgs e)
+        {
+            SetState();
         }
 
         /// <summary>
@@ -70,7 +79,7 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
         protected override void OnDetaching()
         {
             AssociatedObject.IsVisibleChanged -= OnVisibilityChanged;
-            if (TargetObject != null) TargetObject.IsVisibleChanged -= OnVisibilityChanged;
+            if (TargetObject != null) TargetObject.IsVisibleChanged -= OnTargetVisibilityChanged;
         }
 
         private bool _firstTime = true;
