@@ -79,6 +79,7 @@ namespace Updater.WPF.Tests
         [Theory]
         [InlineData(@"C:\Tools\setup.exe /S /norestart", @"C:\Tools\setup.exe")]
         [InlineData(@"C:\Tools\setup.exe", @"C:\Tools\setup.exe")]
+        [InlineData(@"""C:\Program Files\Tools\setup.exe"" /S", @"""C:\Program Files\Tools\setup.exe""")]
         [InlineData("uninstall --quiet", "uninstall")]
         [InlineData("<none>", "<none>")]
         public void FileStripArgumentsKeepsTheProgram(string i_Command, string i_Program)

@@ -64,8 +64,8 @@ namespace Updater.WPF.Utilities
             string full_filename_with_drive_with_space_with_ext = full_filename_with_drive_with_space + @"\.\w\w\w";
             string quoted_filename_with_space = "\"" + full_filename_with_drive_with_space + "\"";
             string quoted_filename_with_space_with_ext = "\"" + full_filename_with_drive_with_space_with_ext + "\"";
-            string filename_match_nonspace_filename = "((" + nonspace_filename + ")|-(" + quoted_filename_with_space + "))";
-            string filename_match_nonspace_filename_ext = "((" + full_filename_with_drive + ")|-(" + quoted_filename_with_space_with_ext + "))";
+            string filename_match_nonspace_filename = "((" + nonspace_filename + ")|(" + quoted_filename_with_space + "))";
+            string filename_match_nonspace_filename_ext = "((" + full_filename_with_drive + ")|(" + quoted_filename_with_space_with_ext + "))";
             string filename_match_quoted = "^" + full_filename_with_drive_with_space_with_ext;
 
             var regexs = new string[]
