@@ -80,10 +80,15 @@ namespace Updater.WPF.Services
 
                 Color c = Color.FromArgb( 0xff, 0xd8, 0x2a, 0x2e );
 
-                g.FillEllipse( new SolidBrush( c ), left, top, width, height );
-                g.DrawString( i_Number.ToString(), f, new SolidBrush( Color.White ),
-                              left + ( width - stringSize.Width ) / 2, top + ( height - stringSize.Height ) / 2 );
+                using ( var fill = new SolidBrush( c ) )
+                using ( var textBrush = new SolidBrush( Color.White ) )
+                {
+                    g.FillEllipse( fill, left, top, width, height );
+                    g.DrawString( i_Number.ToString(), f, textBrush,
+                                  left + ( width - stringSize.Width ) / 2, top + ( height - stringSize.Height ) / 2 );
+                }
 
+                f.Dispose();
                 g.Dispose();
 
                 if ( _badgeGdiHandle != null )
@@ -92,6 +97,7 @@ namespace Updater.WPF.Services
                 }
 
                 _badgeGdiHandle = Icon.FromHandle( existingIcon.GetHicon() );
+                existingIcon.Dispose();
 
                 return _badgeGdiHandle;
             }
@@ -133,10 +139,15 @@ namespace Updater.WPF.Services
 
                 Color c = Color.FromArgb( 0xff, 0xf4, 0xc4, 0x00 );
 
-                g.FillEllipse( new SolidBrush( c ), left, top, width, height );
-                g.DrawString( text, f, new SolidBrush( Color.Black ), left + 1 + ( width - stringSize.Width ) / 2,
-                              top + ( height - stringSize.Height ) / 2 );
+                using ( var fill = new SolidBrush( c ) )
+                using ( var textBrush = new SolidBrush( Color.Black ) )
+                {
+                    g.FillEllipse( fill, left, top, width, height );
+                    g.DrawString( text, f, textBrush, left + 1 + ( width - stringSize.Width ) / 2,
+                                  top + ( height - stringSize.Height ) / 2 );
+                }
 
+                f.Dispose();
                 g.Dispose();
 
                 if ( _bangGdiHandle != null )
@@ -145,6 +156,7 @@ namespace Updater.WPF.Services
                 }
 
                 _bangGdiHandle = Icon.FromHandle( existingIcon.GetHicon() );
+                existingIcon.Dispose();
 
                 return _bangGdiHandle;
             }

@@ -125,12 +125,13 @@ namespace Updater.WPF.Services
             }
             catch(Exception i_Exception)
             {
-                // Failures are shown and logged here and not rethrown, so the caller's catch and
-                // the uninstall-command save run only if no exception escapes this method.
+                // Failures are shown and logged here, then rethrown, so the caller skips the
+                // uninstall-command save.
                 i_Package.UpdateStatus(ProductStates.Install_Failed);
                 i_Package.ErrorStateMessage = Properties.Resources.InstallService_InstallPackage_Refresh_and_try_again;
                 new MessageBoxService().ShowError(i_Exception.Message);
                 Logger.Error(i_Exception);
+                throw;
             }
         }
     }

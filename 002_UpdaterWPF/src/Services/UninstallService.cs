@@ -28,9 +28,8 @@ namespace Updater.WPF.Services
         {
             try
             {
-                // First throws when no node matches; the catch below then returns null instead of
-                // falling back to Settings.
-                var node = _updateService.UpdaterDal.CatalogManager.UpdateManger.FindByGuid(i_Package.DownloadInfo.ParentGuid).First();
+                // No node when the parent entry has left the catalog; Settings is asked then.
+                var node = _updateService.UpdaterDal.CatalogManager.UpdateManger.FindByGuid(i_Package.DownloadInfo.ParentGuid).FirstOrDefault();
                 var info = node?.MetaData.DownloadInfos.FirstOrDefault(i_X => i_X.Version == i_Package.InstalledVersion);
                 // Prefers the catalog's command for the installed version; otherwise uses the one
                 // saved after an earlier install, or empty when none was saved.

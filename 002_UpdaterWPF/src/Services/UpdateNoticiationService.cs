@@ -82,11 +82,17 @@ namespace Updater.WPF.Services
             {
                 await Task.Delay(TimeSpan.FromSeconds(Settings.Get<int>("ToastDelay", 120)));
                 CreateToast(i_AppPackage);
-                // This runs on a thread-pool thread. The list is not locked, so overlapping
-                // scheduled toasts can touch it at the same moment.
-                TimeDelayedToasts.RemoveCompleted();
+                // This runs on a thread-pool thread, so the list is locked against overlapping
+                // scheduled toasts.
+                lock (TimeDelayedToasts)
+                {
+                    TimeDelayedToasts.RemoveCompleted();
+                }
             });
-            TimeDelayedToasts.Add(zDelayToast);
+            lock (TimeDelayedToasts)
+            {
+                TimeDelayedToasts.Add(zDelayToast);
+            }
             zDelayToast.Start();
         }
 
@@ -111,9 +117,15 @@ namespace Updater.WPF.Services
             {
                 await Task.Delay(TimeSpan.FromSeconds(Settings.Get<int>("ToastDelay", 120)));
                 CreateToast(i_AppPackage);
-                TimeDelayedToasts.RemoveCompleted();
+                lock (TimeDelayedToasts)
+                {
+                    TimeDelayedToasts.RemoveCompleted();
+                }
             });
-            TimeDelayedToasts.Add(zDelayToast);
+            lock (TimeDelayedToasts)
+            {
+                TimeDelayedToasts.Add(zDelayToast);
+            }
             zDelayToast.Start();
         }
 
@@ -129,45 +141,53 @@ namespace Updater.WPF.Services
                 return;
             }
 
-            // The toast id is stored per package identity, with '/' replaced by '.' to form the
-            // settings key. A package seen before reuses its stored id. A new package takes
-            // ToastIdStart + 1, so the first package ever gets 1.
-            var zToastEvenId = Settings.Get<int>(i_AppPackage.Identity.Replace('/', '.'),
-                Settings.Get<int>("ToastIdStart", 0) + 1);
+            int zToastEvenId;
 
-            // If a toast with this id is already tracked, the old toast is removed first and the
-            // new one reuses the same tag, so the toast is replaced rather than repeated. Only new
-            // ids advance the counter and get saved.
-            if (PastNotificationAppPackages.ContainsKey(zToastEvenId))
+            // Delayed toasts run on thread-pool threads, so the counter and the tracked toasts
+            // are locked while an id is taken.
+            lock (PastNotificationAppPackages)
             {
-                try
+                // The toast id is stored per package identity, with '/' replaced by '.' to form the
+                // settings key. A package seen before reuses its stored id. A new package takes
+                // ToastIdStart + 1, so the first package ever gets 1.
+                zToastEvenId = Settings.Get<int>(i_AppPackage.Identity.Replace('/', '.'),
+                    Settings.Get<int>("ToastIdStart", 0) + 1);
+
+                // If a toast with this id is already tracked, the old toast is removed first and the
+                // new one reuses the same tag, so the toast is replaced rather than repeated. Only new
+                // ids advance the counter and get saved; a stored id, first shown after a restart,
+                // leaves the counter where it is.
+                if (PastNotificationAppPackages.ContainsKey(zToastEvenId))
                 {
-                    Windows.UI.Notifications.ToastNotificationManager.History.Remove(
-                        zToastEvenId.ToString(), NotificationGroupId, _appId);
-                    Logger.Debug("Toast removed");
-                    // The entry is removed here because Add below throws on a duplicate key. If
-                    // History.Remove throws, the entry stays, Add then fails, and the new toast,
-                    // already shown, is logged as an error.
-                    PastNotificationAppPackages.Remove(zToastEvenId);
+                    try
+                    {
+                        Windows.UI.Notifications.ToastNotificationManager.History.Remove(
+                            zToastEvenId.ToString(), NotificationGroupId, _appId);
+                        Logger.Debug("Toast removed");
+                        // The entry is removed here because Add below throws on a duplicate key. If
+                        // History.Remove throws, the entry stays, Add then fails, and the new toast,
+                        // already shown, is logged as an error.
+                        PastNotificationAppPackages.Remove(zToastEvenId);
+                    }
+                    catch
+                    {
+                        Logger.Debug("Toast not found");
+                    }
                 }
-                catch
+                else if (zToastEvenId == Settings.Get<int>("ToastIdStart", 0) + 1)
                 {
-                    Logger.Debug("Toast not found");
-                }
-            }
-            else
-            {
-                // The counter wraps to 0 at int.MaxValue, so the next new package gets id 1
-                // instead of overflowing on the + 1 above.
-                Settings.Set("ToastIdStart", zToastEvenId == int.MaxValue ? 0 : zToastEvenId);
-                Settings.Set(i_AppPackage.Identity.Replace('/', '.'), zToastEvenId);
-                try
-                {
-                    Settings.Save();
-                }
-                catch (Exception ex)
-                {
-                    Logger.Error(ex, "Could not save settings");
+                    // The counter wraps to 0 at int.MaxValue, so the next new package gets id 1
+                    // instead of overflowing on the + 1 above.
+                    Settings.Set("ToastIdStart", zToastEvenId == int.MaxValue ? 0 : zToastEvenId);
+                    Settings.Set(i_AppPackage.Identity.Replace('/', '.'), zToastEvenId);
+                    try
+                    {
+                        Settings.Save();
+                    }
+                    catch (Exception ex)
+                    {
+                        Logger.Error(ex, "Could not save settings");
+                    }
                 }
             }
 
@@ -245,7 +265,10 @@ namespace Updater.WPF.Services
                              i_AppPackage.DownloadInfo.RemoteVersion + ")");
                 // The package is tracked only after Show succeeds, so a failed toast is never
                 // replaced later.
-                PastNotificationAppPackages.Add(zToastEvenId, i_AppPackage);
+                lock (PastNotificationAppPackages)
+                {
+                    PastNotificationAppPackages.Add(zToastEvenId, i_AppPackage);
+                }
             }
 
             catch (Exception ex)
@@ -371,9 +394,8 @@ namespace Updater.WPF.Services
 
         private static void ConvertToJpeg(this UIElement i_UiElement, string i_IconFilename, double i_Resolution)
         {
-            // The JPEG bytes travel as a string decoded and re-encoded with Encoding.Default, so
-            // the written file matches the encoder output only if that code page maps every byte
-            // value back to itself.
+            // The JPEG bytes travel as a string decoded and re-encoded with Latin-1, which maps
+            // every byte value to one character and back, so the file matches the encoder output.
             var zBitmapString = CreateJpeg(ConvertToBitmap(i_UiElement, i_Resolution));
             if (i_IconFilename != null)
             {
@@ -386,7 +408,7 @@ namespace Updater.WPF.Services
 
                     using (var zMemoryStream = File.Create(i_IconFilename))
                     {
-                        using (var zStreamWriter = new StreamWriter(zMemoryStream, Encoding.Default))
+                        using (var zStreamWriter = new StreamWriter(zMemoryStream, Encoding.GetEncoding(28591)))
                         {
                             zStreamWriter.Write(zBitmapString);
                             zStreamWriter.Close();
@@ -412,7 +434,7 @@ namespace Updater.WPF.Services
             {
                 encoder.Save(ms);
                 ms.Seek(0, SeekOrigin.Begin);
-                using (var reader = new StreamReader(ms, Encoding.Default))
+                using (var reader = new StreamReader(ms, Encoding.GetEncoding(28591)))
                 {
                     jpegString = reader.ReadToEnd();
                     reader.Close();

@@ -458,7 +458,7 @@ namespace Updater.WPF.Services
 									// The updater's own package is never written to history, so it
 									// is toasted again on every catalog change while an update
 									// stays available.
-									if (availableUpdate.Identity != UniversalUpdaterPackage.Identity)
+									if (availableUpdate.Identity != UniversalUpdaterPackage?.Identity)
 									{
 										history.Insert(notificationHistory);
 									}
@@ -768,13 +768,16 @@ namespace Updater.WPF.Services
 				return;
 			}
 
+			// The installed list changes on the UI thread only, so the background work reads a copy
+			// taken there.
+			List<ProductRemote> installedApps = Application.Current.Dispatcher.Invoke(() => InstalledAppsCollections.ToList());
 			Task.Run(() =>
 			{
 				List<string> safe = new List<string>();
 
 				foreach (string cacheFile in Directory.EnumerateFiles(ClrExtensions.ToDownloadCache(), "*.*", SearchOption.AllDirectories))
 				{
-					foreach (ProductRemote product in InstalledAppsCollections)
+					foreach (ProductRemote product in installedApps)
 					{
 						foreach (AppPackage package in product.InstalledPackages)
 						{

@@ -257,12 +257,15 @@ namespace Updater.WPF.Services
                     httpRequest.UserAgent = "GarrolorUU";
                     httpRequest.Timeout = 15000;
 
-                    var httpResponse = httpRequest.GetResponse();
+                    using (var httpResponse = httpRequest.GetResponse())
+                    {
+                        var stream = httpResponse.GetResponseStream() ?? throw new InvalidOperationException();
 
-                    var stream = httpResponse.GetResponseStream() ?? throw new InvalidOperationException();
-
-                    var reader = new StreamReader(stream);
-                    return reader.ReadToEnd();
+                        using (var reader = new StreamReader(stream))
+                        {
+                            return reader.ReadToEnd();
+                        }
+                    }
                 }
             }
             catch (Exception e)
