@@ -161,8 +161,8 @@ namespace Updater.WPF.Views.AssociatedUpdatesWindow
                 Logger.Trace(preReqFile.Conditions.Any() ? $" PreReq: Are Conditions Met = {evaluation.ConditionsMet}" : " PreReq: No special Conditions specified");
 
                 // When RequiredPackage is null this message reads latestInstalled, which is null
-                // if nothing was found.
-                Logger.Trace(evaluation.RequiredPackage != null ? $" PreReq: Required version = {evaluation.RequiredPackage?.DownloadInfo.Version}" : $" PreReq: Required version satisfied with installed version ({latestInstalled.DisplayName}) version : {latestInstalled.InstalledVersion})");
+                // if nothing was found; the message then names no package.
+                Logger.Trace(evaluation.RequiredPackage != null ? $" PreReq: Required version = {evaluation.RequiredPackage?.DownloadInfo.Version}" : $" PreReq: Required version satisfied with installed version ({latestInstalled?.DisplayName}) version : {latestInstalled?.InstalledVersion})");
                 Logger.Trace($" PreReq: Recommended version = {evaluation.RecommendedPackage?.DownloadInfo.Version}");
                 
                 if (evaluation.VersionNotFound)

@@ -389,6 +389,14 @@ namespace Updater.WPF.Views.MainView
                                                     });
                 }
             }
+            catch (Exception e)
+            {
+                i_Package.UpdateStatus(ProductStates.Error);
+
+                i_Package.ErrorStateMessage = e.Message;
+
+                Logger.Error(e, $"Could not install package ({i_Package})");
+            }
             finally
             {
                 IsBusy = false;
@@ -421,7 +429,8 @@ namespace Updater.WPF.Views.MainView
             }
             catch (Exception e)
             {
-                Console.WriteLine(e.Message);
+                Logger.Error(e, $"Could not uninstall package ({i_Package})");
+                CannoliMessageBox.Service.ShowError(e.Message);
             }
         }
 
@@ -432,6 +441,7 @@ namespace Updater.WPF.Views.MainView
             // Captured before the dialog so that a cancelled download can restore the state the
             // package had before it.
             var previousState = i_Package.State;
+            var isOperationStarted = false;
 
             try
             {
@@ -449,6 +459,7 @@ namespace Updater.WPF.Views.MainView
                 }
 
                 _telemetryClient.StartOperation(false);
+                isOperationStarted = true;
                 _telemetryClient.TrackEvent($"Download installer to location", i_Package);
 
                 await _telemetryClient.DependencyOperationAsync(async () =>
@@ -495,7 +506,10 @@ namespace Updater.WPF.Views.MainView
             finally
             {
                 IsBusy = false;
-                _telemetryClient.EndOperation();
+                if (isOperationStarted)
+                {
+                    _telemetryClient.EndOperation();
+                }
             }
 
         }

@@ -74,6 +74,10 @@ namespace Updater.WPF.Views.NewsView
 			{
 				HasContent = false;
 			}
+			else
+			{
+				HasContent = true;
+			}
 		}
 
 		public NewsViewModel()
@@ -107,13 +111,8 @@ namespace Updater.WPF.Views.NewsView
 				return;
 			}
 			HasContent = true;
-			CurrentArticleIndex++;
-			// Wraps to the first article. Example: with 3 articles, index 2 advances to 3 and is
-			// reset to 0.
-			if (CurrentArticleIndex >= UpdateService.HeadlineArticles.Count)
-			{
-				CurrentArticleIndex = 0;
-			}
+			// Wraps to the first article. Example: with 3 articles, index 2 advances to 0.
+			CurrentArticleIndex = CurrentArticleIndex + 1 >= UpdateService.HeadlineArticles.Count ? 0 : CurrentArticleIndex + 1;
 		}
 
 		private void OnSetCurrentCommand(object i_Obj)

@@ -77,10 +77,10 @@ namespace Updater.WPF.Views.VersionInfoWindow
 					{
 						try
 						{
-							// A null BaselineDownloadInfo throws here and is caught, leaving
-							// CurrentVersion and InstalledDate unchanged.
-							CurrentVersion = value.BaselineDownloadInfo.Version;
-							InstalledDate = value.BaselineDownloadInfo.RemoteDateTime;
+							// A null BaselineDownloadInfo clears CurrentVersion and InstalledDate, so
+							// nothing of the package shown before stays.
+							CurrentVersion = value.BaselineDownloadInfo?.Version;
+							InstalledDate = value.BaselineDownloadInfo?.RemoteDateTime ?? default(DateTime);
 							InstalledOrReleaseDateLabel = Properties.Resources.VersionInfo_ReleaseDate;
 						}
 						catch (Exception e)
