@@ -193,9 +193,8 @@ namespace Cannoli.UniversalSettings
 
         public void Set<T>(string i_ElementName, T i_Value)
         {
-            XElement element = null;
             var lowered = i_ElementName.ToLowerInvariant();
-            element = _document.XPathSelectElement("config/" + lowered);
+            var element = _document.XPathSelectElement("config/" + lowered);
 
             if (element == null)
             {

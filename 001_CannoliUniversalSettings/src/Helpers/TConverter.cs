@@ -33,8 +33,7 @@ namespace Cannoli.UniversalSettings.Helpers
             var converter = TypeDescriptor.GetConverter(i_T);
             // Throws when the converter for T cannot convert from the given value; Get catches
             // this and returns its default.
-            var ret = converter.ConvertFrom(i_Value);
-            return ret;
+            return converter.ConvertFrom(i_Value);
         }
 
         /// <summary>
