@@ -177,16 +177,16 @@ namespace AppPackageControl
         /// </summary>
         private static void DerivedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            var appPackage = d as AppPackageControl;
+            var control = d as AppPackageControl;
 
-            appPackage?.PropertyChanged?.Invoke(appPackage, new PropertyChangedEventArgs(string.Empty));
+            control?.PropertyChanged?.Invoke(control, new PropertyChangedEventArgs(string.Empty));
         }
 
         private static void DisplayTypeChanged(System.Windows.DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            var appPackage = d as AppPackageControl;
+            var control = d as AppPackageControl;
 
-            appPackage?.ChangeDisplayType();
+            control?.ChangeDisplayType();
         }
 
         private void ChangeDisplayType()
@@ -195,10 +195,9 @@ namespace AppPackageControl
             // returns early, and OnApplyTemplate applies the value later.
             if (_layoutRoot == null || CurrentDisplayType == null) return;
 
-            string displayType = CurrentDisplayType;
             // The name must match a VisualState defined on the Grid itself; an unknown name
             // changes nothing.
-            VisualStateManager.GoToElementState(_layoutRoot, displayType, true);
+            VisualStateManager.GoToElementState(_layoutRoot, CurrentDisplayType, true);
         }
     }
 }

@@ -10,7 +10,7 @@ namespace AppPackageControl
     /// </summary>
     public class SetStateBehavior : Behavior<UIElement>
     {
-        public static readonly DependencyProperty StateProperty = DependencyProperty.Register("State", typeof(ProductStates), typeof(SetStateBehavior), new UIPropertyMetadata((PropertyChangedCallback)UpdateState));
+        public static readonly DependencyProperty StateProperty = DependencyProperty.Register("State", typeof(ProductStates), typeof(SetStateBehavior), new UIPropertyMetadata(UpdateState));
 
         public ProductStates State
         {
@@ -26,7 +26,7 @@ namespace AppPackageControl
             set                 {SetValue(StateSwitchEnabledProperty,value);}
         }
 
-        public static readonly DependencyProperty AllowInstallsProperty = DependencyProperty.Register("AllowInstalls", typeof(bool), typeof(SetStateBehavior), new UIPropertyMetadata((PropertyChangedCallback)UpdateState));
+        public static readonly DependencyProperty AllowInstallsProperty = DependencyProperty.Register("AllowInstalls", typeof(bool), typeof(SetStateBehavior), new UIPropertyMetadata(UpdateState));
 
         public bool AllowInstalls
         {
