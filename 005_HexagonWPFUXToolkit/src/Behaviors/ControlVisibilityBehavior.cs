@@ -92,43 +92,43 @@ namespace Hexagon.WPF.UXToolkit.Behaviors
             // Equals and NotEqual compare lower-cased strings, so "True" equals "true".
             if (Operator == Operators.Equals || Operator == Operators.NotEqual)
             {
-                var value1 = binding.ToString().ToLower();
-                var value2 = (Value ?? "").ToLower();
+                var bindingText = binding.ToString().ToLower();
+                var valueText = (Value ?? "").ToLower();
                 switch (Operator)
                 {
                     case Operators.Equals:
-                        result = value1 == value2;
+                        result = bindingText == valueText;
                         break;
 
                     case Operators.NotEqual:
-                        result = value1 != value2;
+                        result = bindingText != valueText;
                         break;
                 }
             }
             else
             {
                 // Text that is no number counts as 0, as Value does.
-                double num;
-                if (binding is string text) double.TryParse(text, out num);
-                else num = System.Convert.ToDouble(binding);
-                double.TryParse(Value, out var num2);
+                double bindingNumber;
+                if (binding is string text) double.TryParse(text, out bindingNumber);
+                else bindingNumber = System.Convert.ToDouble(binding);
+                double.TryParse(Value, out var valueNumber);
 
                 switch (Operator)
                 {
                     case Operators.GreaterThan:
-                        result = num > num2;
+                        result = bindingNumber > valueNumber;
                         break;
 
                     case Operators.GreaterThanOrEqual:
-                        result = num >= num2;
+                        result = bindingNumber >= valueNumber;
                         break;
 
                     case Operators.LessThan:
-                        result = num < num2;
+                        result = bindingNumber < valueNumber;
                         break;
 
                     case Operators.LessThanOrEqual:
-                        result = num <= num2;
+                        result = bindingNumber <= valueNumber;
                         break;
                 }
             }
