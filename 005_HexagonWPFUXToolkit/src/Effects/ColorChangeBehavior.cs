@@ -1,7 +1,6 @@
 using System.Windows;
 using System.Windows.Interactivity;
 using System.Windows.Media;
-using Hexagon.WPF.UXToolkit.Effects;
 
 // ReSharper disable once CheckNamespace
 namespace Hexagon.WPF.UXToolkit.Effects
@@ -16,7 +15,7 @@ namespace Hexagon.WPF.UXToolkit.Effects
 
         public static readonly DependencyProperty TintColorProperty = DependencyProperty.Register("TintColor",
             typeof(SolidColorBrush), typeof(ColorChangeBehavior),
-            new UIPropertyMetadata(new SolidColorBrush(Color.FromRgb(255, 255, 255)), OnChanged));
+            new UIPropertyMetadata(new SolidColorBrush(Colors.White), OnChanged));
 
         public SolidColorBrush TintColor
         {

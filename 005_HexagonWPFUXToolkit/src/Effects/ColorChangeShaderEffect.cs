@@ -73,11 +73,9 @@ namespace Hexagon.WPF.UXToolkit.Effects
         /// </summary>
         private static void UpdateEnabled(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            if (!(d is ColorChangeShaderEffect element)) return;
+            if (!(d is ColorChangeShaderEffect effect)) return;
 
-            var x = (bool)e.NewValue;
-
-            element.Internal = x ? 1 : 0;
+            effect.Internal = (bool)e.NewValue ? 1 : 0;
         }
 
         public Brush Input

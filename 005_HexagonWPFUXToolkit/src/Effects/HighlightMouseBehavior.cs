@@ -2,7 +2,6 @@ using System.Windows;
 using System.Windows.Input;
 using System.Windows.Interactivity;
 using System.Windows.Media;
-using Hexagon.WPF.UXToolkit.Effects;
 
 // ReSharper disable once CheckNamespace
 namespace Hexagon.WPF.UXToolkit.Effects
