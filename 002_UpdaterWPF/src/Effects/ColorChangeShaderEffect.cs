@@ -29,7 +29,7 @@ namespace Updater.WPF.Effects
             InputProperty = RegisterPixelShaderSamplerProperty("Input", type, 0);
 
             TintColorProperty = DependencyProperty.Register("TintColor", typeof(Color), type,
-                new PropertyMetadata(Color.FromArgb(255, 0, 0, 0),
+                new PropertyMetadata(Colors.Black,
                     PixelShaderConstantCallback(0)));
         }
 

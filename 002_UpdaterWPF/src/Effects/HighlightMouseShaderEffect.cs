@@ -41,7 +41,7 @@ namespace Updater.WPF.Effects
 
             HighlightColorProperty = DependencyProperty.Register(
                 "HighlightColor", typeof(Color), typeof(HighlightMouseShaderEffect),
-                new PropertyMetadata(Color.FromArgb(255, 0, 0, 0),
+                new PropertyMetadata(Colors.Black,
                     PixelShaderConstantCallback(1)));
 
             RadiusProperty = DependencyProperty.Register(
