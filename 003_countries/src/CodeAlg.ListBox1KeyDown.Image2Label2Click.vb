@@ -13,7 +13,7 @@ Partial Module CodeAlg
         ' Handlers do nothing while the project is still initialising, so setup cannot close the
         ' window, move focus or change the caption.
         If RunProj.isINITIALIZATED Then Exit Sub
-        Dim sobiatmp As New PropertysSobyt(DirectCast(Window10List_box10.MyObj, Object), e, Nothing, "Key down")
+        Dim sobiatmp As New PropertysSobyt(Window10List_box10.MyObj, e, Nothing, "Key down")
         ' Both sides are upper-cased, so the key name matches in any case. Only Escape, F1 and F2
         ' act, and other keys fall through.
         If returnBoolean(UCase(sobiatmp.ParamyUp(MyZnak & "KEY PRESSED")) = UCase("escape")) Then             '5.1.1
@@ -48,7 +48,7 @@ Partial Module CodeAlg
 #Region "Window10Image20"
     Sub Window10Image20_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Window10Image20.Click
         If RunProj.isINITIALIZATED Then Exit Sub
-        Dim sobiatmp As New PropertysSobyt(DirectCast(Window10Image20.MyObj, Object), e, Nothing, "Click")
+        Dim sobiatmp As New PropertysSobyt(Window10Image20.MyObj, e, Nothing, "Click")
         RunProj.GetObjFromUniqName("Window1.Label2").Props.Visible = "Yes"         '4.2
         sobiatmp.Zavershit()
     End Sub
@@ -56,7 +56,7 @@ Partial Module CodeAlg
 #Region "Window10Label20"
     Sub Window10Label20_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Window10Label20.Click
         If RunProj.isINITIALIZATED Then Exit Sub
-        Dim sobiatmp As New PropertysSobyt(DirectCast(Window10Label20.MyObj, Object), e, Nothing, "Click")
+        Dim sobiatmp As New PropertysSobyt(Window10Label20.MyObj, e, Nothing, "Click")
         RunProj.GetObjFromUniqName("Window1.Label2").Props.Visible = "No"         '4.2
         sobiatmp.Zavershit()
     End Sub
