@@ -10,7 +10,7 @@ Partial Module CodeAlg
         If RunProj.isINITIALIZATED = True Then Exit Sub
         ' This object is finished only by Zavershit at the end, so any new early exit below would
         ' skip that call.
-        Dim sobytie As New PropertysSobyt(Window10Stopwatch10.MyObj, e, Nothing, "Tick")
+        Dim frame As New PropertysSobyt(Window10Stopwatch10.MyObj, e, Nothing, "Tick")
         ' The title text takes the form month/day/year hour:minute.
         RunProj.GetObjFromUniqName("Window1.Memory2").Props.Value() = RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Month(RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Now) & "/" & RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Dayofmonth(RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Now) & "/" & RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Year(RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Now) & " " & RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Hour(RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Now) & ":" & RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Minute(RunProj.GetObjFromUniqName("_Useful objects._Date").Props.Now)
         RunProj.GetObjFromUniqName("Window1.Window1").Props.Text = RunProj.GetObjFromUniqName("Window1.Memory2").Props.Value() & " - EXPLORER™ Country Observer"
@@ -51,7 +51,7 @@ Partial Module CodeAlg
                 End If
             End If
         End If
-        sobytie.Zavershit()
+        frame.Zavershit()
     End Sub
 
 End Module

@@ -8,8 +8,8 @@ Partial Module CodeAlg
         If RunProj.isINITIALIZATED Then
             Exit Sub
         End If
-        ' _zob is opened for this event and closed by Zavershit at the end of the handler.
-        Dim _zob As New PropertysSobyt(Window10Table10.MyObj, e, Nothing, "Selection changed")
+        ' frame is opened for this event and closed by Zavershit at the end of the handler.
+        Dim frame As New PropertysSobyt(Window10Table10.MyObj, e, Nothing, "Selection changed")
 
 
         ' The country name comes from column 1 of the selected row. The flag is "<name>.png", and
@@ -109,7 +109,7 @@ Partial Module CodeAlg
             RunProj.GetObjFromUniqName("Window1.Label2").Props.Text = ""
         End If
 
-        _zob.Zavershit()
+        frame.Zavershit()
     End Sub
 
 End Module

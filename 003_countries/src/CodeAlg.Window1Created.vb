@@ -4,9 +4,9 @@ Partial Module CodeAlg
         ' While the project is still initializing, the window keeps its designer values and
         ' nothing below runs.
         If RunProj.isINITIALIZATED Then Exit Sub
-        ' ProgrammZveno is closed by Zavershit at the end of this handler. Any early exit added
+        ' frame is closed by Zavershit at the end of this handler. Any early exit added
         ' below should call Zavershit first so the two stay paired.
-        Dim ProgrammZveno As New PropertysSobyt(Window10Window10.MyObj, e, Nothing, "Created")
+        Dim frame As New PropertysSobyt(Window10Window10.MyObj, e, Nothing, "Created")
 
         ' Existfile answers with a string that is compared to "Yes" case-insensitively. The string
         ' "Nothing" is the value used here for "no icon".
@@ -64,6 +64,6 @@ Partial Module CodeAlg
         ' non-ASCII text survives only here. A missing file leaves the label empty.
         If returnBoolean(UCase(RunProj.GetObjFromUniqName("_Useful objects._Files and paths").Props.Existfile("Explorerpedia\Countries\" & RunProj.GetObjFromUniqName("Window1.Table1").Props.Itemvalue(RunProj.GetObjFromUniqName("Window1.Table1").Props.Selectedrows, 1) & ".png+\description.txt")) = UCase("Yes")) Then RunProj.GetObjFromUniqName("Window1.Label2").Props.Text = RunProj.GetObjFromUniqName("_Useful objects._Files and paths").Props.Openfile("Explorerpedia\Countries\" & RunProj.GetObjFromUniqName("Window1.Table1").Props.Itemvalue(RunProj.GetObjFromUniqName("Window1.Table1").Props.Selectedrows, 1) & ".png+\description.txt", "UTF-8") Else RunProj.GetObjFromUniqName("Window1.Label2").Props.Text = ""
 
-        ProgrammZveno.Zavershit()
+        frame.Zavershit()
     End Sub
 End Module
