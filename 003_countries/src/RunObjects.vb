@@ -236,8 +236,8 @@ Friend Class runPbProps
             If staraya IsNot Nothing Then staraya.Dispose()
             If CStr(value) = "Nothing" Then Exit Property
             Try
-                Using potok As New FileStream(RealPath(value), FileMode.Open, FileAccess.Read), fail = Drawing.Image.FromStream(potok)
-                    kartinka.Image = New Bitmap(fail)
+                Using potok As New FileStream(RealPath(value), FileMode.Open, FileAccess.Read), loaded = Drawing.Image.FromStream(potok)
+                    kartinka.Image = New Bitmap(loaded)
                 End Using
             Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ArgumentException
             End Try
