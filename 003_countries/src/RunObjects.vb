@@ -81,12 +81,12 @@ Friend Class runTlProps
         Me.tabl = tabl
     End Sub
 
-    Public Sub Opentable(ByVal put As Object)
+    Public Sub Opentable(ByVal filePath As Object)
         otkryta = False
         tabl.Rows.Clear()
         tabl.Columns.Clear()
-        If Not File.Exists(RealPath(put)) Then Exit Sub
-        Dim stroki = File.ReadAllLines(RealPath(put), System.Text.Encoding.UTF8)
+        If Not File.Exists(RealPath(filePath)) Then Exit Sub
+        Dim stroki = File.ReadAllLines(RealPath(filePath), System.Text.Encoding.UTF8)
         If stroki.Length = 0 Then Exit Sub
         For Each zagolovok In stroki(0).Split(ControlChars.Tab)
             tabl.Columns(tabl.Columns.Add(zagolovok, zagolovok)).SortMode = DataGridViewColumnSortMode.NotSortable
@@ -98,14 +98,14 @@ Friend Class runTlProps
         otkryta = True
     End Sub
 
-    Public Sub Savetable(ByVal put As Object)
+    Public Sub Savetable(ByVal filePath As Object)
         If Not otkryta Then Exit Sub
         Dim stroki As New List(Of String) From {String.Join(ControlChars.Tab, tabl.Columns.Cast(Of DataGridViewColumn).Select(Function(k) k.HeaderText))}
         For Each ryad As DataGridViewRow In tabl.Rows
             stroki.Add(String.Join(ControlChars.Tab, ryad.Cells.Cast(Of DataGridViewCell).Select(Function(y) CStr(If(y.Value, "")))))
         Next
-        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(RealPath(put))))
-        File.WriteAllLines(RealPath(put), stroki, New System.Text.UTF8Encoding(False))
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(RealPath(filePath))))
+        File.WriteAllLines(RealPath(filePath), stroki, New System.Text.UTF8Encoding(False))
     End Sub
 
     ''' <summary>
@@ -370,16 +370,16 @@ Friend Class FilesProps
     ''' <summary>
     ''' "Yes" when the file exists, else "No".
     ''' </summary>
-    Public Function Existfile(ByVal put As Object) As String
-        Return If(File.Exists(RealPath(put)), "Yes", "No")
+    Public Function Existfile(ByVal filePath As Object) As String
+        Return If(File.Exists(RealPath(filePath)), "Yes", "No")
     End Function
 
     ''' <summary>
     ''' The file's text in the named encoding ("ascii", "UTF-8"); "" when there is no such file.
     ''' </summary>
-    Public Function Openfile(ByVal put As Object, ByVal kodirovka As Object) As String
-        If Not File.Exists(RealPath(put)) Then Return ""
-        Return File.ReadAllText(RealPath(put), System.Text.Encoding.GetEncoding(CStr(kodirovka)))
+    Public Function Openfile(ByVal filePath As Object, ByVal kodirovka As Object) As String
+        If Not File.Exists(RealPath(filePath)) Then Return ""
+        Return File.ReadAllText(RealPath(filePath), System.Text.Encoding.GetEncoding(CStr(kodirovka)))
     End Function
 End Class
 

@@ -49,8 +49,8 @@ Friend Module RunProj
     ''' <summary>
     ''' The code writes Windows paths, relative to the program's folder (the current directory).
     ''' </summary>
-    Friend Function RealPath(ByVal put As Object) As String
-        Return CStr(put).Replace("\"c, Path.DirectorySeparatorChar)
+    Friend Function RealPath(ByVal filePath As Object) As String
+        Return CStr(filePath).Replace("\"c, Path.DirectorySeparatorChar)
     End Function
 
     ''' <summary>
