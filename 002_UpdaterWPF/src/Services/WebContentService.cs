@@ -173,20 +173,20 @@ namespace Updater.WPF.Services
                             {
                                 Logger.Trace($" Parsing node with format =\n {nodes.First().InnerHtml}");
 
-                                var txt1 = navi.SelectSingleNode(feed.Definition.Title)?.Value;
-                                Logger.Trace($@"Title({feed.Definition.Title}) = {HttpUtility.HtmlDecode(txt1).Trim()}");
+                                var title = navi.SelectSingleNode(feed.Definition.Title)?.Value;
+                                Logger.Trace($@"Title({feed.Definition.Title}) = {HttpUtility.HtmlDecode(title).Trim()}");
 
-                                var txt2 = navi.SelectSingleNode(feed.Definition.Description)?.Value;
-                                Logger.Trace($@"Description({feed.Definition.Description}) = {HttpUtility.HtmlDecode(txt2).Trim()}");
+                                var description = navi.SelectSingleNode(feed.Definition.Description)?.Value;
+                                Logger.Trace($@"Description({feed.Definition.Description}) = {HttpUtility.HtmlDecode(description).Trim()}");
 
-                                var txt3 = RootRelativeUrl(navi.SelectSingleNode(feed.Definition.Image)?.Value, feed.Url);
-                                Logger.Trace($@"Image({feed.Definition.Image}) = {txt3}");
+                                var image = RootRelativeUrl(navi.SelectSingleNode(feed.Definition.Image)?.Value, feed.Url);
+                                Logger.Trace($@"Image({feed.Definition.Image}) = {image}");
 
-                                var txt4 = RootRelativeUrl(navi.SelectSingleNode(feed.Definition.Link)?.Value, feed.Url);
-                                Logger.Trace($@"Link({feed.Definition.Link}) = {txt4}");
+                                var link = RootRelativeUrl(navi.SelectSingleNode(feed.Definition.Link)?.Value, feed.Url);
+                                Logger.Trace($@"Link({feed.Definition.Link}) = {link}");
 
-                                var txt5 = navi.SelectSingleNode(feed.Definition.Tag)?.Value;
-                                Logger.Trace($@"Tag({feed.Definition.Tag}) = {HttpUtility.HtmlDecode(txt5).Trim()}");
+                                var tag = navi.SelectSingleNode(feed.Definition.Tag)?.Value;
+                                Logger.Trace($@"Tag({feed.Definition.Tag}) = {HttpUtility.HtmlDecode(tag).Trim()}");
                             }
                             catch (Exception exception)
                             {
