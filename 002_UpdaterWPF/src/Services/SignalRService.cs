@@ -131,7 +131,7 @@ namespace Updater.WPF.Services
 
             try
             {
-                var fails = new
+                var packetTemplate = new
                 {
                     Code = "",
                     Orders = new[] { new { Identity = "", DownloadInfo = "" } }
@@ -139,13 +139,13 @@ namespace Updater.WPF.Services
 
                 if (i_Message.IsNotNullOrEmpty() && JsonService.IsValidJson(i_Message))
                 {
-                    var factory = JsonConvert.DeserializeAnonymousType(i_Message, fails);
+                    var packet = JsonConvert.DeserializeAnonymousType(i_Message, packetTemplate);
 
-                    foreach (var order in factory.Orders)
+                    foreach (var order in packet.Orders)
                     {
-                        var types = new { DownloadInfo = new Models.DownloadInfo() };
+                        var downloadInfoTemplate = new { DownloadInfo = new Models.DownloadInfo() };
 
-                        var serverDownloadInfo = JsonConvert.DeserializeAnonymousType(order.DownloadInfo, types).DownloadInfo;
+                        var serverDownloadInfo = JsonConvert.DeserializeAnonymousType(order.DownloadInfo, downloadInfoTemplate).DownloadInfo;
 
                         workOrder.Add(order.Identity, serverDownloadInfo);
                     }
