@@ -103,7 +103,7 @@ namespace Updater.WPF.Services
                 // The handlers are attached only after the bridge has initialized, so nothing is
                 // raised through them before that.
                 _signalRCoreBridge.MessageReceivedAction = OnMessageReceivedAction;
-                _signalRCoreBridge.ConnectionStageChangedAction = i_B =>
+                _signalRCoreBridge.ConnectionStateChangedAction = i_B =>
                 {
                     _mediator.NotifyColleagues("ConnectionStatusUpdate", i_B);
                 };

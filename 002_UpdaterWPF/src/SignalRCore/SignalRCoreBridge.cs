@@ -10,7 +10,7 @@ namespace SignalRCore
     /// <summary>
     /// One connection to the SignalR hub that SignalR.json names. Each message the hub sends on the
     /// configured method goes to MessageReceivedAction; every connect and disconnect goes to
-    /// ConnectionStageChangedAction. A dropped connection is started again until the token given
+    /// ConnectionStateChangedAction. A dropped connection is started again until the token given
     /// to InitializeSignalR is cancelled.
     /// </summary>
     public class SignalRCoreBridge
@@ -23,7 +23,7 @@ namespace SignalRCore
 
         public Action<string> MessageReceivedAction { get; set; }
 
-        public Action<bool> ConnectionStageChangedAction { get; set; }
+        public Action<bool> ConnectionStateChangedAction { get; set; }
 
         /// <summary>
         /// Connects, identifying this client by its thumbprint; a failed start throws to the caller.
@@ -82,7 +82,7 @@ namespace SignalRCore
         private void SetConnected(bool i_IsConnected)
         {
             IsConnected = i_IsConnected;
-            ConnectionStageChangedAction?.Invoke(i_IsConnected);
+            ConnectionStateChangedAction?.Invoke(i_IsConnected);
         }
     }
 }
