@@ -141,7 +141,7 @@ namespace Updater.WPF.Services
                 return;
             }
 
-            int zToastEvenId;
+            int zToastId;
 
             // Delayed toasts run on thread-pool threads, so the counter and the tracked toasts
             // are locked while an id is taken.
@@ -150,36 +150,36 @@ namespace Updater.WPF.Services
                 // The toast id is stored per package identity, with '/' replaced by '.' to form the
                 // settings key. A package seen before reuses its stored id. A new package takes
                 // ToastIdStart + 1, so the first package ever gets 1.
-                zToastEvenId = Settings.Get<int>(i_AppPackage.Identity.Replace('/', '.'),
+                zToastId = Settings.Get<int>(i_AppPackage.Identity.Replace('/', '.'),
                     Settings.Get<int>("ToastIdStart", 0) + 1);
 
                 // If a toast with this id is already tracked, the old toast is removed first and the
                 // new one reuses the same tag, so the toast is replaced rather than repeated. Only new
                 // ids advance the counter and get saved; a stored id, first shown after a restart,
                 // leaves the counter where it is.
-                if (PastNotificationAppPackages.ContainsKey(zToastEvenId))
+                if (PastNotificationAppPackages.ContainsKey(zToastId))
                 {
                     try
                     {
                         Windows.UI.Notifications.ToastNotificationManager.History.Remove(
-                            zToastEvenId.ToString(), NotificationGroupId, _appId);
+                            zToastId.ToString(), NotificationGroupId, _appId);
                         Logger.Debug("Toast removed");
                         // The entry is removed here because Add below throws on a duplicate key. If
                         // History.Remove throws, the entry stays, Add then fails, and the new toast,
                         // already shown, is logged as an error.
-                        PastNotificationAppPackages.Remove(zToastEvenId);
+                        PastNotificationAppPackages.Remove(zToastId);
                     }
                     catch
                     {
                         Logger.Debug("Toast not found");
                     }
                 }
-                else if (zToastEvenId == Settings.Get<int>("ToastIdStart", 0) + 1)
+                else if (zToastId == Settings.Get<int>("ToastIdStart", 0) + 1)
                 {
                     // The counter wraps to 0 at int.MaxValue, so the next new package gets id 1
                     // instead of overflowing on the + 1 above.
-                    Settings.Set("ToastIdStart", zToastEvenId == int.MaxValue ? 0 : zToastEvenId);
-                    Settings.Set(i_AppPackage.Identity.Replace('/', '.'), zToastEvenId);
+                    Settings.Set("ToastIdStart", zToastId == int.MaxValue ? 0 : zToastId);
+                    Settings.Set(i_AppPackage.Identity.Replace('/', '.'), zToastId);
                     try
                     {
                         Settings.Save();
@@ -250,11 +250,11 @@ namespace Updater.WPF.Services
                 };
 
 // Construct the toast notification
-                var x = new Windows.Data.Xml.Dom.XmlDocument();
-                x.LoadXml(zToastContent.GetContent());
-                var zToast = new Windows.UI.Notifications.ToastNotification(x)
+                var zToastXml = new Windows.Data.Xml.Dom.XmlDocument();
+                zToastXml.LoadXml(zToastContent.GetContent());
+                var zToast = new Windows.UI.Notifications.ToastNotification(zToastXml)
                 {
-                    Tag = zToastEvenId.ToString(),
+                    Tag = zToastId.ToString(),
                     Group = NotificationGroupId,
                 };
 
@@ -267,7 +267,7 @@ namespace Updater.WPF.Services
                 // replaced later.
                 lock (PastNotificationAppPackages)
                 {
-                    PastNotificationAppPackages.Add(zToastEvenId, i_AppPackage);
+                    PastNotificationAppPackages.Add(zToastId, i_AppPackage);
                 }
             }
 
@@ -353,9 +353,9 @@ namespace Updater.WPF.Services
                 };
 
 // Construct the toast notification
-                var x = new Windows.Data.Xml.Dom.XmlDocument();
-                x.LoadXml(zToastContent.GetContent());
-                var zToast = new Windows.UI.Notifications.ToastNotification(x)
+                var zToastXml = new Windows.Data.Xml.Dom.XmlDocument();
+                zToastXml.LoadXml(zToastContent.GetContent());
+                var zToast = new Windows.UI.Notifications.ToastNotification(zToastXml)
                 {
                     Tag = GlobalToastId,
                     Group = NotificationGroupId,
@@ -406,15 +406,15 @@ namespace Updater.WPF.Services
                         Directory.CreateDirectory(Path.GetDirectoryName(i_IconFilename));
                     }
 
-                    using (var zMemoryStream = File.Create(i_IconFilename))
+                    using (var zFileStream = File.Create(i_IconFilename))
                     {
-                        using (var zStreamWriter = new StreamWriter(zMemoryStream, Encoding.GetEncoding(28591)))
+                        using (var zStreamWriter = new StreamWriter(zFileStream, Encoding.GetEncoding(28591)))
                         {
                             zStreamWriter.Write(zBitmapString);
                             zStreamWriter.Close();
                         }
 
-                        zMemoryStream.Close();
+                        zFileStream.Close();
                     }
                 }
                 catch (Exception ex)
