@@ -273,7 +273,7 @@ namespace Updater.WPF.Services
 		/// Mirrors the current catalog into the configured offline folder so offline clients can
 		/// read it; skipped when offline because the local copy may be stale.
 		/// </summary>
-		private void CatalogManagerOnCatalogUpdated(object i_UpdatedCatalogSettings)
+		private void CatalogManagerOnCatalogUpdated(object i_Sender)
 		{
 			if (GlobalSettings.IsOffline)
 			{
