@@ -704,11 +704,11 @@ namespace Updater.WPF.Views.MainView
                 {
                     // The package must belong to a product in AllAppsCollections, because the
                     // result is used without a null check.
-                    var x = ProductRemote.FindProductRemote(UpdateService.AllAppsCollections, package);
+                    var product = ProductRemote.FindProductRemote(UpdateService.AllAppsCollections, package);
                     package.IsActive = true;
-                    x.RaisePackageCollectionsPropertyChangedEvent();
+                    product.RaisePackageCollectionsPropertyChangedEvent();
 
-                    x.AreOtherVersionsActive = true;
+                    product.AreOtherVersionsActive = true;
                     
                     taskList.Add(_telemetryClient.DependencyOperationAsync(async () =>
                                                                   {
@@ -733,11 +733,11 @@ namespace Updater.WPF.Views.MainView
             // both dialog paths.
             foreach (var package in vm.RequiredPackages.Where(i_X => i_X.IsSelected).Select(i_X => i_X.AppPackage))
             {
-                var x = ProductRemote.FindProductRemote(UpdateService.AllAppsCollections, package);
+                var product = ProductRemote.FindProductRemote(UpdateService.AllAppsCollections, package);
                 package.IsActive = true;
-                x.RaisePackageCollectionsPropertyChangedEvent();
+                product.RaisePackageCollectionsPropertyChangedEvent();
 
-                x.AreOtherVersionsActive = true;
+                product.AreOtherVersionsActive = true;
 
                 taskList.Add(_telemetryClient.DependencyOperationAsync(async () =>
                                                               {
@@ -816,14 +816,14 @@ namespace Updater.WPF.Views.MainView
         private void OnShowOtherVersionsCommand(ProductRemote i_Product)
         {
 
-            var x = new OtherVersionsWindow.OtherVersionsWindow()
+            var window = new OtherVersionsWindow.OtherVersionsWindow()
                     {
                         Owner = WindowService.GetMainWindow()
                     };
-            var vm = x.DataContext as OtherVersionsWindowViewModel;
+            var vm = window.DataContext as OtherVersionsWindowViewModel;
             vm.Product = i_Product;
             
-            if (x.ShowDialog() == true)
+            if (window.ShowDialog() == true)
             {
                 // Choosing a version older than the installed one needs confirmation, because the
                 // newer version is uninstalled. Answering No cancels the whole selection.
@@ -851,18 +851,18 @@ namespace Updater.WPF.Views.MainView
         }
 
 
-        private void OnShowVersionInfoCommand(object[] i_objects)
+        private void OnShowVersionInfoCommand(object[] i_Objects)
         {
-            var x = new VersionInfoWindow.VersionInfoWindow()
+            var window = new VersionInfoWindow.VersionInfoWindow()
                     {
                         Owner = WindowService.GetMainWindow()
                     };
-            var vm = x.DataContext as VersionInfoWindowViewModel;
+            var vm = window.DataContext as VersionInfoWindowViewModel;
             // Expects exactly two items: the product first, then the selected package. A wrong
             // type becomes null through the casts.
-            vm.Product  = i_objects[0] as ProductRemote;
-            vm.Selected = i_objects[1] as AppPackage;
-            x.ShowDialog();
+            vm.Product  = i_Objects[0] as ProductRemote;
+            vm.Selected = i_Objects[1] as AppPackage;
+            window.ShowDialog();
         }
 
         private void LaunchUrl(string i_Url)
