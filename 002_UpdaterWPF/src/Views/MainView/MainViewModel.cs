@@ -245,7 +245,6 @@ namespace Updater.WPF.Views.MainView
             try
             {
                 var localization = LanguageService.GetValidLanguage(Settings.Get("Language", "en")).CultureInfo.Name.ToLower();
-                var version  = Assembly.GetExecutingAssembly().GetName().Version;
                 url              = $"http://docs-dev.vendor.example/universal_updater/help/index.html?lang={localization}";
 
                 // Builds whose configuration contains "dev" keep the development help site. All
