@@ -11,11 +11,9 @@ namespace Updater.WPF.Utilities
         {
             var sb = new StringBuilder();
 
-            string newPath = i_Path;
-
-            for ( int i = 0; i < newPath.Length; i++ )
+            for ( int i = 0; i < i_Path.Length; i++ )
             {
-                char c = newPath[i];
+                char c = i_Path[i];
 
                 if ( c == @"\"[0] )
                 {
@@ -34,11 +32,9 @@ namespace Updater.WPF.Utilities
         {
             var sb = new StringBuilder();
 
-            string newPath = i_Path;
-
-            for (int i = 0; i < newPath.Length; i++)
+            for (int i = 0; i < i_Path.Length; i++)
             {
-                char c = newPath[i];
+                char c = i_Path[i];
 
                 if (c == @"/"[0] )
                 {
