@@ -55,7 +55,7 @@ namespace Updater.WPF.Views.NewsView
 			: this()
 		{
 			WebContentService = i_WebContentService;
-			// Subscribes to slide advances; the subscription is never removed in the shown code.
+			// Subscribes to slide advances; the subscription is never removed.
 			WebContentService.OnAdvanceSlide += AdvanceSlide;
 
 			_telemetryClient = i_TelemetryClient;
